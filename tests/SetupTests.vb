@@ -73,4 +73,40 @@ Public Class SetupTests
         Assert.Single(MachineGroups(), Function(g) g.@Name = "AutoPlan_XCEED")
     End Sub
 
+    <Fact>
+    Public Sub EachPathArgumentGetsAFullTrustUrlGroup()
+        RunToEnd(Start(StartScript, "'""/opt/AutoPlan client""' '/opt/AutoPlan/*'"))
+
+        Assert.Equal({"/opt/AutoPlan client", "/opt/AutoPlan/*"}, UrlGroups())
+    End Sub
+
+    <Fact>
+    Public Sub APathOnAShareIsGrantedUnderItsUncName()
+        Dim mountPoint As String = Path.Combine(PolicyDir, "apps")
+        Directory.CreateDirectory(mountPoint)
+
+        RunToEnd(Start("unshare", "-m sh -c 'mount -t tmpfs //fileserver/apps ""$0"" && exec ""$1"" ""$0/AutoPlan/*""' " & mountPoint & " " & StartScript))
+
+        Assert.Equal({"//fileserver/apps/AutoPlan/*"}, UrlGroups())
+    End Sub
+
+    <Fact>
+    Public Sub AFailedGrantShowsAWarningAndTheNextPathIsStillGranted()
+        Dim program As Process = Start(StartScript, "'' /opt/AutoPlan/")
+
+        ' The warning is a second visible window with the form's caption; Return dismisses it.
+        Dim windows As Integer = 0
+        For tries As Integer = 1 To 120
+            Dim search As Process = Start("xdotool", "search --onlyvisible --name ^Nastaven")
+            windows = search.StandardOutput.ReadToEnd().Split({ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries).Length
+            If windows = 2 Then Exit For
+            Threading.Thread.Sleep(500)
+        Next
+        Assert.Equal(2, windows)
+        Start("xdotool", "key Return").WaitForExit()
+
+        RunToEnd(program)
+        Assert.Equal({"/opt/AutoPlan/"}, UrlGroups())
+    End Sub
+
 End Class
