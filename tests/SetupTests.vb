@@ -5,10 +5,15 @@ Imports System.Text.RegularExpressions
 ''' of its own, and reads the Machine level that it wrote.
 ''' </summary>
 Public Class SetupTests
+    Implements IDisposable
 
     Private Shared ReadOnly RepoDir As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../.."))
     Private Shared ReadOnly StartScript As String = Path.Combine(RepoDir, "stubs/policy/start")
     Private ReadOnly PolicyDir As String = Path.Combine(Path.GetTempPath(), "SetupNETPolicy.Tests", Guid.NewGuid().ToString())
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(PolicyDir, True)
+    End Sub
 
     Private Function Start(ByVal fileName As String, ByVal arguments As String) As Process
         Dim info As New ProcessStartInfo(fileName, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True}
