@@ -81,18 +81,17 @@ Module Setup
             Dim fv_PermissionSet As New System.Security.NamedPermissionSet("FullTrust")
             ''' <summary>Nastavení práv pro zadaný strong name (v hexadecimálním tvaru) – vstupní podmínka.</summary>
             fv_Position = "#6"
-            Dim fv_Temp As String = fc_StrongName
             ' fc_StrongName must be hex, two characters per byte; for example, 320 characters give
             ' 160 bytes. Integer division drops an odd last character, and a non-hex pair makes
             ' Byte.Parse throw.
-            Dim fv_ByteArray(fv_Temp.Length \ 2 - 1) As Byte
+            Dim fv_ByteArray(fc_StrongName.Length \ 2 - 1) As Byte
             fv_Position = "#7"
             For index As Integer = 0 To fv_ByteArray.Length - 1
-                fv_ByteArray(index) = Byte.Parse(fv_Temp.Substring(index * 2, 2), Globalization.NumberStyles.HexNumber)
+                fv_ByteArray(index) = Byte.Parse(fc_StrongName.Substring(index * 2, 2), Globalization.NumberStyles.HexNumber)
             Next
             fv_Position = "#8"
             ' Nothing for name and version means any assembly signed with this key matches.
-            Dim fv_StrongNameMembershipCondition As New StrongNameMembershipCondition(New System.Security.Permissions.StrongNamePublicKeyBlob(fv_ByteArray), Nothing, Nothing)
+            Dim fv_StrongNameMembershipCondition As New StrongNameMembershipCondition(New StrongNamePublicKeyBlob(fv_ByteArray), Nothing, Nothing)
             fv_Position = "#10"
             ''' <summary>Výchozí vstupní podmínka.</summary>
             Dim fv_PolicyStatement As New PolicyStatement(fv_PermissionSet)
