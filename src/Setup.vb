@@ -26,10 +26,10 @@ Module Setup
             'Knihovna Tee.NET (Xceed) není podepsaná!
             SetPolicy1("002400000480000094000000060200000024000052534131000400000100010071E9D3E8FB4B521B04EA8F76D94C5FE657793FF51E88DD9DD1AD6D056525454770A74B63478A1B63ED2AD979E65BEE25DE44BA686242CE430F0C7DF1475C18BEB5467555F740961A969E5E411CA4567C73B471F32815041356C9A106309D46EF9F232CB4BB0B0746475B5DB8CE1D4FCF17D99A80A0F7205DFD03D43B109583C2", "AutoPlan_XCEED", "Plná práva pro grafové komponenty aplikace AUTOPLAN Kniha jízd a AUTOPLAN Cestovní příkazy.")
 
-            Dim fc_Temp As String
-            For Each fc_Temp In My.Application.CommandLineArgs
+            Dim fc_Argument As String
+            For Each fc_Argument In My.Application.CommandLineArgs
                 fc_frmSetup.Refresh()
-                SetPolicy2(fc_Temp)
+                SetPolicy2(fc_Argument)
             Next
 
         Catch exc As Exception
@@ -144,14 +144,14 @@ Module Setup
             If fc_Path.EndsWith("""") Then
                 fc_Path = fc_Path.Substring(0, fc_Path.Length - 1)
             End If
-            Dim fba_PlsAdd As Boolean = fc_Path.EndsWith("*")
-            If fba_PlsAdd Then
+            Dim fv_AddStar As Boolean = fc_Path.EndsWith("*")
+            If fv_AddStar Then
                 fc_Path = fc_Path.Substring(0, fc_Path.Length - 1)
             End If
             ''' <summary>UNC cesta.</summary>
             Dim fv_UncPath As String = MUncPath.GetUncPath(fc_Path)
             If fv_UncPath IsNot Nothing Then fc_Path = fv_UncPath
-            If fba_PlsAdd Then fc_Path = fc_Path & "*"
+            If fv_AddStar Then fc_Path = fc_Path & "*"
             fv_Position = "#2"
             Dim fv_PolicyLevel As PolicyLevel = Nothing
             ''' <summary>Získání Machine (Computer) policy.</summary>
