@@ -4,8 +4,8 @@ Imports System.Security.Policy
 Module Setup
 
     ''' <summary>
-    ''' SetPolicy1 and SetPolicy2 show their own errors and return, so one failed grant does not
-    ''' stop the ones after it. This catch only sees failures outside them.
+    ''' SetStrongNamePolicy and SetPathPolicy show their own errors and return, so one failed grant
+    ''' does not stop the ones after it. This catch only sees failures outside them.
     ''' </summary>
     Public Sub Main()
 
@@ -20,16 +20,16 @@ Module Setup
             fc_frmSetup.Refresh()
 
             'Standardni aplikace Autoplan.
-            SetPolicy1("002400000480000094000000060200000024000052534131000400000100010075005C85C1C8E00DF0D81BAA40466112FE89AA6D831D82B6FD798B9E83242E9DE6120716639F21A61C74F11C98405B9B3E0E3624C7F8CE055DE8B41038D28815B99BA6723B8D47A148F7A5EF56B24B79102705F353278D398AB105FDBA9E46B9F04C0CC1A3B74A09BAADEE8CC5F492DD79B0BF0046FE52B14CADB64E59A627B4", "AutoPlan", "Plná práva pro aplikaci AUTOPLAN Kniha jízd a AUTOPLAN Cestovní příkazy.")
+            SetStrongNamePolicy("002400000480000094000000060200000024000052534131000400000100010075005C85C1C8E00DF0D81BAA40466112FE89AA6D831D82B6FD798B9E83242E9DE6120716639F21A61C74F11C98405B9B3E0E3624C7F8CE055DE8B41038D28815B99BA6723B8D47A148F7A5EF56B24B79102705F353278D398AB105FDBA9E46B9F04C0CC1A3B74A09BAADEE8CC5F492DD79B0BF0046FE52B14CADB64E59A627B4", "AutoPlan", "Plná práva pro aplikaci AUTOPLAN Kniha jízd a AUTOPLAN Cestovní příkazy.")
 
             'Přidání grafových komponend.
             'Knihovna Tee.NET (Xceed) není podepsaná!
-            SetPolicy1("002400000480000094000000060200000024000052534131000400000100010071E9D3E8FB4B521B04EA8F76D94C5FE657793FF51E88DD9DD1AD6D056525454770A74B63478A1B63ED2AD979E65BEE25DE44BA686242CE430F0C7DF1475C18BEB5467555F740961A969E5E411CA4567C73B471F32815041356C9A106309D46EF9F232CB4BB0B0746475B5DB8CE1D4FCF17D99A80A0F7205DFD03D43B109583C2", "AutoPlan_XCEED", "Plná práva pro grafové komponenty aplikace AUTOPLAN Kniha jízd a AUTOPLAN Cestovní příkazy.")
+            SetStrongNamePolicy("002400000480000094000000060200000024000052534131000400000100010071E9D3E8FB4B521B04EA8F76D94C5FE657793FF51E88DD9DD1AD6D056525454770A74B63478A1B63ED2AD979E65BEE25DE44BA686242CE430F0C7DF1475C18BEB5467555F740961A969E5E411CA4567C73B471F32815041356C9A106309D46EF9F232CB4BB0B0746475B5DB8CE1D4FCF17D99A80A0F7205DFD03D43B109583C2", "AutoPlan_XCEED", "Plná práva pro grafové komponenty aplikace AUTOPLAN Kniha jízd a AUTOPLAN Cestovní příkazy.")
 
             Dim fc_Argument As String
             For Each fc_Argument In My.Application.CommandLineArgs
                 fc_frmSetup.Refresh()
-                SetPolicy2(fc_Argument)
+                SetPathPolicy(fc_Argument)
             Next
 
         Catch exc As Exception
@@ -54,7 +54,7 @@ Module Setup
     ''' It is keyed by fc_Name and skipped if a root child with that name already exists.
     ''' fv_Position records the last step reached and appears in the error with the suffix /1.
     ''' </summary>
-    Private Sub SetPolicy1(ByVal fc_StrongName As String, ByVal fc_Name As String, ByVal fc_Description As String)
+    Private Sub SetStrongNamePolicy(ByVal fc_StrongName As String, ByVal fc_Name As String, ByVal fc_Description As String)
 
         Dim fv_Position As String = "#1"
 
@@ -130,7 +130,7 @@ Module Setup
     ''' the star is added back afterwards. If the lookup fails, the trimmed path is used as it
     ''' stands.
     ''' </summary>
-    Private Sub SetPolicy2(ByVal fc_Path As String)
+    Private Sub SetPathPolicy(ByVal fc_Path As String)
 
         Dim fv_Position As String = "#1"
 

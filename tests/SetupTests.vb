@@ -51,7 +51,7 @@ Public Class SetupTests
         RunToEnd(Start(StartScript, ""))
 
         Dim source As String = File.ReadAllText(Path.Combine(RepoDir, "src/Setup.vb"))
-        Dim calls As MatchCollection = Regex.Matches(source, "SetPolicy1\(""(\w+)"", ""(\w+)"", ""([^""]+)""\)")
+        Dim calls As MatchCollection = Regex.Matches(source, "SetStrongNamePolicy\(""(\w+)"", ""(\w+)"", ""([^""]+)""\)")
         Assert.Equal(2, calls.Count)
         For Each setPolicy1 As Match In calls
             Dim group As XElement = Assert.Single(MachineGroups(), Function(g) g.@Name = setPolicy1.Groups(2).Value)
