@@ -53,11 +53,11 @@ Public Class SetupTests
         Dim source As String = File.ReadAllText(Path.Combine(RepoDir, "src/Setup.vb"))
         Dim calls As MatchCollection = Regex.Matches(source, "SetStrongNamePolicy\(""(\w+)"", ""(\w+)"", ""([^""]+)""\)")
         Assert.Equal(2, calls.Count)
-        For Each setPolicy1 As Match In calls
-            Dim group As XElement = Assert.Single(MachineGroups(), Function(g) g.@Name = setPolicy1.Groups(2).Value)
+        For Each keyCall As Match In calls
+            Dim group As XElement = Assert.Single(MachineGroups(), Function(g) g.@Name = keyCall.Groups(2).Value)
             AssertFullTrust(group)
-            Assert.Equal(setPolicy1.Groups(3).Value, group.@Description)
-            Assert.Equal(setPolicy1.Groups(1).Value, group.Element("IMembershipCondition").@PublicKeyBlob)
+            Assert.Equal(keyCall.Groups(3).Value, group.@Description)
+            Assert.Equal(keyCall.Groups(1).Value, group.Element("IMembershipCondition").@PublicKeyBlob)
         Next
     End Sub
 
